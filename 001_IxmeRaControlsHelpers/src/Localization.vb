@@ -127,7 +127,7 @@ Public Class Localization
                 ' the text of each child's first node. Comments and empty children are skipped,
                 ' and a repeated name keeps the last value.
                 For Each currentNode As System.Xml.XmlNode In document("root")
-                    If currentNode.NodeType <> Xml.XmlNodeType.Comment And currentNode.ChildNodes.Count > 0 Then
+                    If currentNode.NodeType <> System.Xml.XmlNodeType.Comment And currentNode.ChildNodes.Count > 0 Then
                         If Resources(currentNode.Attributes("name").Value) Is Nothing Then
                             Resources.Add(currentNode.Attributes("name").Value, currentNode.ChildNodes(0).InnerText)
                         Else
