@@ -1,10 +1,10 @@
 #!/usr/bin/env bash
-# Builds everything and runs the tests under Mono.
+# Builds everything, starts the example sites and their stand-ins, runs the tests under Mono, stops.
 set -euo pipefail
 cd "$(dirname "$0")"
-./build.sh
+trap './start.sh stop' EXIT
+./start.sh
 status=0
-mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe tests/bin/Debug/net48/Tests.dll | tee out.log || status=$?
-awk -F'[:,] *' '/Total:/ { print $2-$4-$6-$8 " passed, " $4+$6 " failed, " $8 " skipped" }' out.log
-rm -f out.log
+mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe tests/bin/Debug/net48/Tests.dll | tee out/tests.log || status=$?
+awk -F'[:,] *' '/Total:/ { print $2-$4-$6-$8 " passed, " $4+$6 " failed, " $8 " skipped" }' out/tests.log
 exit $status

@@ -274,28 +274,28 @@ Namespace Common
 		''' </summary>
 		Private Shared Sub TranslateWeekDayText(ByRef xNewNode As XmlNode, ByVal Language As String)
 			' Replace weekday string - t attribute
-			Dim invariantText As String = xNewNode.Attributes.Item("t").InnerText.ToLower
+			Dim invariantText As String = xNewNode.Attributes("t").InnerText.ToLower
 			' Sunday
 			If invariantText = "sunday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Sunday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Sunday", Language)
 				' Monday
 			ElseIf invariantText = "monday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Monday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Monday", Language)
 				' Tuesday
 			ElseIf invariantText = "tuesday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Tuesday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Tuesday", Language)
 				' Wednesday
 			ElseIf invariantText = "wednesday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Wednesday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Wednesday", Language)
 				' Thursday
 			ElseIf invariantText = "thursday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Thursday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Thursday", Language)
 				' Friday
 			ElseIf invariantText = "friday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Friday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Friday", Language)
 				' Saturday
 			ElseIf invariantText = "saturday" Then
-				xNewNode.Attributes.Item("t").InnerText = Localization.GetString("xml.Day.Saturday", Language)
+				xNewNode.Attributes("t").InnerText = Localization.GetString("xml.Day.Saturday", Language)
 			End If
 		End Sub
 
