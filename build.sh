@@ -2,11 +2,17 @@
 # Builds the three parts, the stand-ins and the tests, and lays out the web sites in out/.
 set -euo pipefail
 cd "$(dirname "$0")"
-dotnet build IxmeRa.slnx -nologo -v q
-rm -rf out && mkdir -p out
+dotnet build IxmeRa.slnx -nologo -v q -clp:ErrorsOnly
+rm -rf out/weather out/portal out/helpers
 dll() { cp "$1"/src/bin/Debug/net48/*.dll "$2"; }
 
 # The Weather and Search controls' example
 mkdir -p out/weather/bin
 cp -r 003_IxmeRaWeather/example/. 003_IxmeRaWeather/web/. out/weather/
 dll 003_IxmeRaWeather out/weather/bin
+
+# The stand-in portal with the DNN module in DesktopModules
+mkdir -p out/portal/bin out/portal/DesktopModules/IxmeRaWeather
+cp -r stubs/DotNetNuke/Portal/. out/portal/
+cp -r 002_IxmeRaDNNWeather/web/. 003_IxmeRaWeather/web/. out/portal/DesktopModules/IxmeRaWeather/
+dll 002_IxmeRaDNNWeather out/portal/bin

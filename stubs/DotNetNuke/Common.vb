@@ -7,7 +7,7 @@ Namespace Common
         ''' <summary>The host settings of Portal.config.</summary>
         Public Shared ReadOnly Property HostSettings As Hashtable
             Get
-                Return PortalSettings.Values("/portal/host/setting")
+                Return PortalSettings.Values(PortalSettings.Config().SelectNodes("/portal/host/setting"))
             End Get
         End Property
     End Class

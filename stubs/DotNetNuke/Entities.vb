@@ -29,7 +29,7 @@ Namespace Entities.Modules
 
         Public ReadOnly Property UserInfo As UserInfo
             Get
-                Return UserInfo.Current
+                Return DotNetNuke.Entities.Users.UserInfo.Current()
             End Get
         End Property
 
@@ -62,10 +62,10 @@ Namespace Entities.Portals
             Return DirectCast(context.Items("Portal.config"), XmlDocument)
         End Function
 
-        ''' <summary>The name and value attributes of the elements that a path selects.</summary>
-        Public Shared Function Values(ByVal path As String) As Hashtable
+        ''' <summary>The name and value attributes of setting elements.</summary>
+        Public Shared Function Values(ByVal settings As XmlNodeList) As Hashtable
             Dim table As New Hashtable
-            For Each node As XmlElement In Config().SelectNodes(path)
+            For Each node As XmlElement In settings
                 table(node.GetAttribute("name")) = node.GetAttribute("value")
             Next
             Return table

@@ -1,0 +1,10 @@
+<%@ Page Inherits="DotNetNuke.Portal.DefaultPage" %>
+<html>
+<head><title>Stand-in portal</title></head>
+<body>
+<form id="form" runat="server">
+  <a href="Login.aspx">Sign in</a>
+  <asp:PlaceHolder id="modules" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,12 @@
+<%@ Page Inherits="DotNetNuke.Portal.LoginPage" %>
+<html>
+<head><title>Sign in</title></head>
+<body>
+<form id="form" runat="server">
+  User name: <asp:TextBox id="username" runat="server" />
+  Password: <asp:TextBox id="password" runat="server" TextMode="Password" />
+  <asp:Button id="signin" runat="server" Text="Sign in" />
+  <asp:Label id="message" runat="server" />
+</form>
+</body>
+</html>
