@@ -170,7 +170,7 @@ Public Class PortalTests
         Configure(ModuleOf(1, "WeatherStation=USNY1434"))
         SignIn("carol")
         Browser.Open("/portal/Default.aspx?debugweatherlang=")
-        Assert.StartsWith("CurrentCulture:en-US<br/>PreferredLocale:de-DE<br/>PortalDefault:de-AT<br/>WeatherLocale:de-DE", Browser.Html)
+        Assert.StartsWith("CurrentCulture:en-US<br/>PreferredLocale:de-DE<br/>PortalDefault:de-AT<br/>WeatherLocale:de-DE<html>", Browser.Html)
     End Sub
 
     <Fact>
