@@ -16,3 +16,10 @@ mkdir -p out/portal/bin out/portal/DesktopModules/IxmeRaWeather
 cp -r stubs/DotNetNuke/Portal/. out/portal/
 cp -r 002_IxmeRaDNNWeather/web/. 003_IxmeRaWeather/web/. out/portal/DesktopModules/IxmeRaWeather/
 dll 002_IxmeRaDNNWeather out/portal/bin
+
+# The helper library's example, with the advapi32 stand-in beside the library
+mkdir -p out/helpers/bin out/helpers/XmlData
+cp 001_IxmeRaControlsHelpers/example/Default.aspx 001_IxmeRaControlsHelpers/example/web.config out/helpers/
+cp 003_IxmeRaWeather/web/XmlData/en-US.xml out/helpers/XmlData/
+cp 001_IxmeRaControlsHelpers/example/bin/Debug/net48/*.dll stubs/advapi32/IxmeRaControlsHelpers.dll.config out/helpers/bin/
+gcc -shared -fPIC -o out/helpers/bin/libadvapi32.so stubs/advapi32/advapi32.c

@@ -13,7 +13,10 @@ mkdir -p "$run"
 stop
 export MONO_IOMAP=all
 mono stubs/WeatherService/bin/Debug/net48/WeatherService.exe 8089 > "$run/weather-service.log" 2>&1 & echo $! > "$run/weather-service.pid"
-fastcgi-mono-server4 /applications=/weather:"$PWD/out/weather",/portal:"$PWD/out/portal" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 & echo $! > "$run/fastcgi.pid"
+mkdir -p "$run"/Maildir/{tmp,new,cur}
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$run/Maildir" > "$run/smtp.log" 2>&1 & echo $! > "$run/smtp.pid"
+# ASP.NET runs the bin assemblies from a shadow copy: the advapi32 stand-in is found through the library path.
+LD_LIBRARY_PATH="$PWD/out/helpers/bin" fastcgi-mono-server4 /applications=/weather:"$PWD/out/weather",/portal:"$PWD/out/portal",/helpers:"$PWD/out/helpers" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 & echo $! > "$run/fastcgi.pid"
 cat > "$run/nginx.conf" <<CONF
 pid $run/nginx.pid;
 error_log $run/nginx-error.log;
@@ -39,3 +42,4 @@ nginx -c "$run/nginx.conf"
 for i in $(seq 60); do curl -sf -o /dev/null http://127.0.0.1:8080/weather/Default.aspx && break; sleep 1; done
 echo "The Weather and Search controls: http://127.0.0.1:8080/weather/Default.aspx"
 echo "The DNN module in the stand-in portal: http://127.0.0.1:8080/portal/Default.aspx"
+echo "The helper library's example: http://127.0.0.1:8080/helpers/Default.aspx (mail arrives in $run/Maildir)"

@@ -68,7 +68,7 @@ Public Class Email
                     intN = AttachmentFiles.Count - 1
                     For i = 0 To intN
                         If FileExists(AttachmentFiles.Item(i)) = True Then
-                            .Attachments.Add(AttachmentFiles.Item(i))
+                            .Attachments.Add(New Mail.MailAttachment(AttachmentFiles.Item(i)))
                         End If
                     Next
 
