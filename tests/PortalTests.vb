@@ -31,9 +31,10 @@ Public Class PortalTests
         Return Regex.Match(Browser.Html, $"<div class=""Module"" id=""Module{id}"">(.*?)(<div class=""Module""|</form>)", RegexOptions.Singleline).Groups(1).Value.Replace(ChrW(160), " "c)
     End Function
 
-    Private Sub SignIn(ByVal name As String)
-        Browser.Open("/portal/Login.aspx")
-        Browser.PostBack("signin", "", New Dictionary(Of String, String) From {{"username", name}, {"password", name}})
+    Private Sub SignIn(ByVal name As String, Optional ByVal browser As Browser = Nothing)
+        browser = If(browser, Me.Browser)
+        browser.Open("/portal/Login.aspx")
+        browser.PostBack("signin", "", New Dictionary(Of String, String) From {{"username", name}, {"password", name}})
     End Sub
 
     Private Sub Look(ByVal id As Integer, ByVal text As String)
@@ -121,8 +122,7 @@ Public Class PortalTests
         Assert.Null(Browser.Cookies.GetCookies(New Uri(Browser.Root))($"m{id}:WeatherLocation"))
 
         Dim again As New Browser
-        again.Open("/portal/Login.aspx")
-        again.PostBack("signin", "", New Dictionary(Of String, String) From {{"username", "bob"}, {"password", "bob"}})
+        SignIn("bob", again)
         Assert.Contains("<div class=""WeatherTitle"">Newark, NJ</div>", again.Html)
     End Sub
 
@@ -160,8 +160,7 @@ Public Class PortalTests
 
         Configure(ModuleOf(2, "WeatherStation=USNY1434"))
         Dim french As New Browser
-        french.Open("/portal/Login.aspx")
-        french.PostBack("signin", "", New Dictionary(Of String, String) From {{"username", "dave"}, {"password", "dave"}})
+        SignIn("dave", french)
         Assert.Contains("Feels like", french.Html)
     End Sub
 
