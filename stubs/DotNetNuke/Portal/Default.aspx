@@ -1,4 +1,5 @@
 <%@ Page Inherits="DotNetNuke.Portal.DefaultPage" %>
+<%-- The stand-in portal's page: shows the module instances that Portal.config lists. --%>
 <html>
 <head><title>Stand-in portal</title></head>
 <body>

@@ -1,4 +1,5 @@
 <%@ Page Inherits="DotNetNuke.Portal.LoginPage" %>
+<%-- The stand-in portal's sign-in page, for the users that Portal.config lists. --%>
 <html>
 <head><title>Sign in</title></head>
 <body>
