@@ -169,7 +169,8 @@ Public Class PortalTests
         Configure(ModuleOf(1, "WeatherStation=USNY1434"))
         SignIn("carol")
         Browser.Open("/portal/Default.aspx?debugweatherlang=")
-        Assert.StartsWith("CurrentCulture:en-US<br/>PreferredLocale:de-DE<br/>PortalDefault:de-AT<br/>WeatherLocale:de-DE<html>", Browser.Html)
+        Assert.StartsWith("CurrentCulture:en-US<br/>PreferredLocale:de-DE<br/>PortalDefault:de-AT<br/>WeatherLocale:de-DE", Browser.Html)
+        Assert.Single(Regex.Matches(Browser.Html, "CurrentCulture:").Cast(Of Match)())
     End Sub
 
     <Fact>
