@@ -39,6 +39,11 @@ Public Class Browser
         Return Send(New Uri(_url, Attribute(Regex.Match(Html, "<form[^>]*>").Value, "action")), body)
     End Function
 
+    ''' <summary>The page between a start pattern and the first end pattern after it, no-break spaces as spaces.</summary>
+    Public Function Section(ByVal start As String, ByVal ending As String) As String
+        Return Regex.Match(Html, start & "(.*?)(" & ending & ")", RegexOptions.Singleline).Groups(1).Value.Replace(ChrW(160), " "c)
+    End Function
+
     Private Shared Function Attribute(ByVal tag As String, ByVal name As String) As String
         Dim found As Match = Regex.Match(tag, "\s" & name & "=""([^""]*)""")
         Return If(found.Success, HttpUtility.HtmlDecode(found.Groups(1).Value), Nothing)

@@ -28,7 +28,7 @@ Public Class PortalTests
 
     ''' <summary>What the module instance with this id shows.</summary>
     Private Function Shown(ByVal id As Integer) As String
-        Return Regex.Match(Browser.Html, $"<div class=""Module"" id=""Module{id}"">(.*?)(<div class=""Module""|</form>)", RegexOptions.Singleline).Groups(1).Value.Replace(ChrW(160), " "c)
+        Return Browser.Section($"<div class=""Module"" id=""Module{id}"">", "<div class=""Module""|</form>")
     End Function
 
     Private Sub SignIn(ByVal name As String, Optional ByVal browser As Browser = Nothing)

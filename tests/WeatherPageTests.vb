@@ -5,9 +5,9 @@ Imports System.Text.RegularExpressions
 Public Class WeatherPageTests
     Private ReadOnly Browser As New Browser
 
-    ''' <summary>The part of the page that the Weather control with this id renders.</summary>
+    ''' <summary>What the page shows under the heading that starts so.</summary>
     Private Function Control(ByVal heading As String) As String
-        Return Regex.Match(Browser.Html, heading & "[^<]*</h3>(.*?)(<h3>|</form>)", RegexOptions.Singleline).Groups(1).Value.Replace(ChrW(160), " "c)
+        Return Browser.Section(heading & "[^<]*</h3>", "<h3>|</form>")
     End Function
 
     <Fact>
