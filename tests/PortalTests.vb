@@ -71,6 +71,10 @@ Public Class PortalTests
         Browser.PostBack("m1$w", "switch")
         Assert.Contains("WeatherExtended", Shown(1))
         Assert.Contains(">Back to today</a>", Shown(1))
+
+        Browser.PostBack("m1$w", "switch")
+        Assert.Contains("WeatherToday", Shown(1))
+        Assert.Contains(">Extended forecast</a>", Shown(1))
     End Sub
 
     <Fact>

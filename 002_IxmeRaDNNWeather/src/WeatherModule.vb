@@ -77,8 +77,9 @@ Public MustInherit Class WeatherModule
             s.Visible = False
         End If
 
-        ' If the user has chosen to put "today" someplace other then in the extended forecast, set that here
-        If Settings.Contains("SeparateForecast") AndAlso Boolean.Parse(Settings.Item("SeparateForecast").ToString) Then
+        ' If the user has chosen to put "today" someplace other then in the extended forecast, set that here.
+        ' Only on the first request: on a postback the control's ViewState keeps the style its switch chose.
+        If Not IsPostBack AndAlso Settings.Contains("SeparateForecast") AndAlso Boolean.Parse(Settings.Item("SeparateForecast").ToString) Then
             If Settings.Contains("SeparateOptions") Then
                 Select Case Settings.Item("SeparateOptions").ToString.ToLower
                     Case "b"
