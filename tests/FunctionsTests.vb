@@ -25,5 +25,6 @@ Public Class FunctionsTests
     Public Sub BuildQuerystringUrl_RemovesOneIdFromSeveral()
         Assert.Equal("/Default.aspx?weather=aOc", Toggle("weather=aObOc", "b"))
         Assert.Equal("/Default.aspx?weather=bOc", Toggle("weather=aObOc", "a"))
+        Assert.Equal("/Default.aspx?weather=11", Toggle("weather=1O11", "1"))
     End Sub
 End Class

@@ -76,18 +76,19 @@ Namespace Common
 					For Each workItem As String In aryItems
 						trimmedItem = workItem
 						If trimmedItem.Length > 0 Then
-							' UniqueIdentifier already exists in querystring - take it out!
+							' UniqueIdentifier already exists in querystring - take it out! Only the whole
+							' item goes, so removing 1 from "1O11" leaves "11".
 							If UniqueIdentifier = trimmedItem Then
-								newQueryItem = items.Replace(trimmedItem, String.Empty)
+								newQueryItem = (QueryDelimiter & items & QueryDelimiter).Replace(QueryDelimiter & trimmedItem & QueryDelimiter, QueryDelimiter.ToString)
 								Exit For
 							Else
 								newQueryItem = items & QueryDelimiter & UniqueIdentifier
 							End If
 						End If
 					Next
-					' Removing an item can leave a doubled or edge delimiter. Removing b from
-					' "aObOc" gives "aOOc", which is collapsed to "aOc". Removing a gives "ObOc",
-					' which is trimmed to "bOc".
+					' Removing an item leaves an edge delimiter, and the list may hold a doubled one,
+					' which is collapsed. Removing b from "aObOc" gives "OaOcO", which is trimmed to
+					' "aOc".
 					Dim criteria As String = QueryDelimiter & QueryDelimiter
 					newQueryItem = newQueryItem.Trim(QueryDelimiter).Replace(criteria, QueryDelimiter.ToString)
 					Return BuildNewURL(Request.Url.PathAndQuery.Replace(String.Format(FORMAT_STRING, items), String.Empty), String.Format(FORMAT_STRING, newQueryItem))
@@ -123,7 +124,7 @@ Namespace Common
 		End Function
 
 		Public Shared Function SearchForLocation(ByVal Location As String) As DataSet
-			Dim sbURL As New StringBuilder(String.Format("http://xoap.weather.com/search/search?where={0}", Location))
+			Dim sbURL As New StringBuilder(String.Format("http://xoap.weather.com/search/search?where={0}", HttpUtility.UrlEncode(Location)))
 			Dim mrRequest As New MakeRequest
 			' A Nothing request makes the search return Nothing rather than an empty DataSet.
 			Dim myHttpWebRequest As HttpWebRequest = mrRequest.Create(sbURL.ToString)
@@ -135,10 +136,13 @@ Namespace Common
 				' named in the response.
 				reader.XmlResolver = Nothing
 				Dim ds As New DataSet
-				ds.ReadXml(reader)
-				reader.Close()
-				ResponseStream.Close()
-				myHttpWebResponse.Close()
+				Try
+					ds.ReadXml(reader)
+				Finally
+					reader.Close()
+					ResponseStream.Close()
+					myHttpWebResponse.Close()
+				End Try
 				Return ds
 			Else
 				Return Nothing
@@ -171,11 +175,13 @@ Namespace Common
 					reader.XmlResolver = Nothing
 
 					xDocument = New XmlDocument
-					xDocument.Load(reader)
-
-					reader.Close()
-					ResponseStream.Close()
-					myHttpWebResponse.Close()
+					Try
+						xDocument.Load(reader)
+					Finally
+						reader.Close()
+						ResponseStream.Close()
+						myHttpWebResponse.Close()
+					End Try
 
 					' A root "error" element marks a failed lookup. Such a document is returned
 					' untranslated, because the translators expect "cc" and "dayf" elements.
@@ -215,7 +221,7 @@ Namespace Common
 #Region " cc "
 			Dim oNewNode As XmlNode
 			Dim sDate As String
-			Const DateTimeFormat As String = "M/d/yy"
+			Const DateTimeFormat As String = "M'/'d'/'yy"
 
 			' Assumes the response has a "cc" element, which is requested with cc=y. Without it
 			' the next lines throw a NullReferenceException.
@@ -224,16 +230,15 @@ Namespace Common
 			' lsup - change date
 			If Not oNewNode.Item("lsup") Is Nothing Then
 				' The lsup value holds a date followed by a time. When the date is today or
-				' yesterday in "M/d/yy" form, only the text after it is kept. Any other value gets
-				' today's date put in front. The "/" in the format becomes the current culture's
-				' date separator, so the prefix matches only when that culture writes dates the
-				' way the service does.
+				' yesterday in "M/d/yy" form, only the text after it is kept. An older date stays as
+				' sent, and a value with no date gets today's date put in front. The "/" is quoted
+				' in the format, so every culture writes it as the service does.
 				sDate = oNewNode.Item("lsup").InnerText
 				If sDate.StartsWith(Now.ToString(DateTimeFormat)) Then
 					oNewNode.Item("lsup").InnerText = sDate.Replace(Now.ToString(DateTimeFormat) & " ", String.Empty)
 				ElseIf sDate.StartsWith(Now.AddDays(-1).ToString(DateTimeFormat)) Then
 					oNewNode.Item("lsup").InnerText = sDate.Replace(Now.AddDays(-1).ToString(DateTimeFormat) & " ", String.Empty)
-				Else
+				ElseIf Not sDate Like "*/*/*" Then
 					oNewNode.Item("lsup").InnerText = Now.ToString(DateTimeFormat) & " " & sDate
 				End If
 			End If
