@@ -82,9 +82,13 @@ Public Class HelpersPageTests
         Browser.Open("/helpers/Default.aspx")
         Browser.PostBack("toggle")
         Assert.Contains("display:none", Regex.Match(Browser.Html, panel).Value)
+        Browser.PostBack("toggle")
+        Assert.Contains("display:block", Regex.Match(Browser.Html, panel).Value)
         Browser.Open("/helpers/Default.aspx")
         Browser.PostBack("clientToggle")
         Assert.Contains("display:none", Regex.Match(Browser.Html, panel).Value)
+        Browser.PostBack("clientToggle")
+        Assert.Contains("display:block", Regex.Match(Browser.Html, panel).Value)
         Browser.Open("/helpers/Default.aspx")
         Browser.PostBack("serverToggle")
         Assert.DoesNotMatch(panel, Browser.Html)
@@ -101,6 +105,8 @@ Public Class HelpersPageTests
         Assert.Equal($"mid=7; name=; id={Guid.Empty}", Shown("parameters"))
         Browser.Open("/helpers/Default.aspx?mid=abc")
         Assert.StartsWith("mid=-1;", Shown("parameters"))
+        Browser.Open("/helpers/Default.aspx?mid=1.5")
+        Assert.StartsWith("mid=-1;", Shown("parameters"))
         Browser.Open("/helpers/Default.aspx?id=not-a-guid")
         Assert.StartsWith("FormatException: ", Shown("parameters"))
     End Sub
@@ -116,5 +122,18 @@ Public Class HelpersPageTests
     Public Sub Localization_TranslatesTheListsKeys()
         Browser.Open("/helpers/Default.aspx")
         Assert.Matches(">Monday</option>\s*<option[^>]*>Wind</option>\s*<option[^>]*>Sunny</option>", Browser.Html)
+    End Sub
+
+    <Fact>
+    Public Sub Localization_ARegionalCultureWithNoFileFallsBackToItsLanguageThenEnUs()
+        Dim site As String = Path.Combine(Browser.Sites, "helpers")
+        File.WriteAllText(Path.Combine(site, "Culture.aspx"), File.ReadAllText(Path.Combine(site, "Default.aspx")).Replace("<%@ Page ", "<%@ Page UICulture=""fr-CA"" "))
+        File.WriteAllText(Path.Combine(site, "XmlData", "fr.xml"), "<root><data name=""xml.Day.Monday"">Lundi</data></root>")
+        Try
+            Browser.Open("/helpers/Culture.aspx")
+            Assert.Matches(">Lundi</option>\s*<option[^>]*>Wind</option>", Browser.Html)
+        Finally
+            File.Delete(Path.Combine(site, "XmlData", "fr.xml"))
+        End Try
     End Sub
 End Class

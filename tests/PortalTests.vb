@@ -162,10 +162,11 @@ Public Class PortalTests
             File.Delete(Path.Combine(data, "de.xml"))
         End Try
 
-        Configure(ModuleOf(2, "WeatherStation=USNY1434"))
+        Configure(ModuleOf(2, "WeatherStation=USNY1434", "UserInput=True"))
         Dim french As New Browser
         SignIn("dave", french)
         Assert.Contains("Feels like", french.Html)
+        Assert.Contains(">Look up</a>", french.Html)
     End Sub
 
     <Fact>

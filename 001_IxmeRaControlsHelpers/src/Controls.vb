@@ -5,7 +5,7 @@ Public Class Controls
 
     ''' <summary>
     ''' ForceShow wins over ForceHide. A hidden result is still rendered (Visible stays True) with
-    ''' display:none, so client script can show it without a postback.
+    ''' display:none, so client script can show it without a postback; the next toggle shows it.
     ''' </summary>
     Public Shared Sub Toggle(ByRef ctl As WebControl, Optional ByVal ForceShow As Boolean = False, Optional ByVal ForceHide As Boolean = False)
         If ForceShow Then
@@ -13,7 +13,7 @@ Public Class Controls
         ElseIf ForceHide Then
             ctl.Visible = False
         Else
-            ctl.Visible = Not ctl.Visible
+            ctl.Visible = Not ctl.Visible OrElse ctl.Style("display") = "none"
         End If
         If Not ctl.Visible Then
             ' Without this, a hidden control would not be rendered at all, leaving nothing for the
@@ -41,10 +41,10 @@ Public Class Controls
 
     ''' <summary>
     ''' Hides with display:none instead of leaving the control out of the page, so it always
-    ''' renders.
+    ''' renders; the next toggle shows it.
     ''' </summary>
     Public Shared Sub ClientToggle(ByRef ctl As WebControl)
-        ctl.Visible = Not ctl.Visible
+        ctl.Visible = Not ctl.Visible OrElse ctl.Style("display") = "none"
         If Not ctl.Visible Then
             ctl.Visible = True
             ctl.Style.Add("display", "none")

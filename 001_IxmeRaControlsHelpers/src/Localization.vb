@@ -31,19 +31,26 @@ Public Class Localization
 
         If System.Globalization.CultureInfo.CurrentUICulture.Name <> "en-US" Then
             ' iteration 1
-            Dim ResourcesCollection As Hashtable = LoadResources(System.Globalization.CultureInfo.CurrentUICulture.Name)
-            ' LoadResources throws instead of returning Nothing, so a missing culture file ends
-            ' the lookup with an exception rather than falling back.
-            If Not ResourcesCollection Is Nothing And ResourcesCollection.ContainsKey(name) Then
-                FinalString = ResourcesCollection(name).ToString
-            End If
-
-            ' iteration 2
-            If FinalString Is Nothing Then
-                ResourcesCollection = LoadResources(System.Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName)
+            Dim ResourcesCollection As Hashtable = Nothing
+            ' LoadResources throws instead of returning Nothing, so a missing culture file is
+            ' caught here and the lookup falls back.
+            Try
+                ResourcesCollection = LoadResources(System.Globalization.CultureInfo.CurrentUICulture.Name)
                 If Not ResourcesCollection Is Nothing And ResourcesCollection.ContainsKey(name) Then
                     FinalString = ResourcesCollection(name).ToString
                 End If
+            Catch ex As Exceptions.MissingFiles
+            End Try
+
+            ' iteration 2
+            If FinalString Is Nothing Then
+                Try
+                    ResourcesCollection = LoadResources(System.Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName)
+                    If Not ResourcesCollection Is Nothing And ResourcesCollection.ContainsKey(name) Then
+                        FinalString = ResourcesCollection(name).ToString
+                    End If
+                Catch ex As Exceptions.MissingFiles
+                End Try
             End If
         End If
 
@@ -70,11 +77,15 @@ Public Class Localization
             If languageCode Is Nothing OrElse languageCode.Length = 0 Then
                 FinalString = GetString(name)
             Else
-                ' Not inside the Try, so a missing file for the full code throws.
-                Dim ResourcesCollection As Hashtable = LoadResources(languageCode)
-                If Not ResourcesCollection Is Nothing And ResourcesCollection.ContainsKey(name) Then
-                    FinalString = ResourcesCollection(name).ToString
-                End If
+                ' A missing file for the full code is skipped, as one for its neutral part is.
+                Dim ResourcesCollection As Hashtable = Nothing
+                Try
+                    ResourcesCollection = LoadResources(languageCode)
+                    If Not ResourcesCollection Is Nothing And ResourcesCollection.ContainsKey(name) Then
+                        FinalString = ResourcesCollection(name).ToString
+                    End If
+                Catch ex As Exceptions.MissingFiles
+                End Try
 
                 If FinalString Is Nothing Then ' try at least for a similar language
                     Try

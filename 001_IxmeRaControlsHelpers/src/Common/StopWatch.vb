@@ -40,9 +40,10 @@ Public Class StopWatch
     End Sub
 
     Public Sub Reset()
-        ' Stores only the millisecond part (0–999), unlike Start and Stop.
+        ' Stores only the millisecond part (0–999), unlike Start. The stop time is cleared, so
+        ' GetTime after a new Start measures up to now.
         StartTime = Now.Millisecond
-        StopTime = Now.Millisecond
+        StopTime = 0
     End Sub
 
     ''' <summary>

@@ -24,18 +24,18 @@ Public Class MakeRequest
                     objWebRequest.Proxy = New WebProxy(ProxyServer)
                 End If
 
-                ' The credentials go on the request itself, not on the proxy.
+                ' The credentials go on the proxy, which asks for them.
                 If Not (Common.Null.IsNull(ProxyUsername) OrElse Common.Null.IsNull(ProxyPassword)) Then
                     Dim ProxyCredential As String = ProxyUsername
                     Dim ProxyPass As String = ProxyPassword
 
                     If ProxyCredential.IndexOf("\"c) = -1 Then
                         ' No domain/username combination
-                        objWebRequest.Credentials = New NetworkCredential(ProxyCredential, ProxyPass)
+                        objWebRequest.Proxy.Credentials = New NetworkCredential(ProxyCredential, ProxyPass)
                     Else
                         ' Domain/username combination present
                         Dim ProxyDomain As String = Strings.Left(ProxyCredential, InStr(ProxyCredential, "\") - 1)
-                        objWebRequest.Credentials = New NetworkCredential(ProxyCredential, ProxyPass, ProxyDomain)
+                        objWebRequest.Proxy.Credentials = New NetworkCredential(ProxyCredential.Substring(ProxyDomain.Length + 1), ProxyPass, ProxyDomain)
                     End If
                 End If
             End If

@@ -13,10 +13,11 @@ Public Class Parameter
         If id = True Then name = "smid"
 
         If Page.CurrentRequest(name) <> "" Then
-            ' IsNumeric accepts values like "1.5" that Convert.ToInt32 rejects with an exception.
-            ' A missing or non-numeric value gives -1.
-            If IsNumeric(Page.CurrentRequest(name)) = True Then
-                Return Convert.ToInt32(Page.CurrentRequest(name))
+            ' IsNumeric accepts values like "1.5" that are no Integer. A missing, non-numeric or
+            ' non-integer value gives -1.
+            Dim value As Integer
+            If IsNumeric(Page.CurrentRequest(name)) = True AndAlso Integer.TryParse(Page.CurrentRequest(name), value) Then
+                Return value
             End If
         End If
 
