@@ -15,6 +15,7 @@ Public Class Browser
 
     Public ReadOnly Cookies As New CookieContainer
     Public Property Html As String
+    Public Property UserAgent As String = "Mozilla/5.0 (X11; Linux x86_64) Chrome/120.0"
     Private _url As Uri
 
     Public Function Open(ByVal path As String) As String
@@ -53,7 +54,7 @@ Public Class Browser
         Dim request As HttpWebRequest = DirectCast(WebRequest.Create(url), HttpWebRequest)
         request.Proxy = Nothing
         request.CookieContainer = Cookies
-        request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) Chrome/120.0"
+        request.UserAgent = UserAgent
         If body IsNot Nothing Then
             request.Method = "POST"
             request.ContentType = "application/x-www-form-urlencoded"

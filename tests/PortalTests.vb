@@ -103,7 +103,7 @@ Public Class PortalTests
 
     <Fact>
     Public Sub Search_ChoiceIsKeptInACookieForAVisitor()
-        Configure(ModuleOf(1, "WeatherStation=USNY1434", "UserInput=True", "DisplayLocation=dnam"))
+        Configure(ModuleOf(1, "WeatherStation=USNY1434", "UserInput=True", "DisplayLocation=dnam") & ModuleOf(2, "WeatherStation=USNJ0355", "DisplayLocation=dnam"))
         Browser.Open("/portal/Default.aspx")
         Look(1, "paris")
         Assert.Contains("<div class=""WeatherTitle"">Paris, France</div>", Shown(1))
@@ -113,6 +113,7 @@ Public Class PortalTests
         Assert.Equal("FRXX0076", Browser.Cookies.GetCookies(New Uri(Browser.Root))("m1:WeatherLocation").Value)
 
         Assert.Contains("<div class=""WeatherTitle"">New York, NY</div>", New Browser().Open("/portal/Default.aspx"))
+        Assert.Contains("<div class=""WeatherTitle"">Newark, NJ</div>", New Browser With {.UserAgent = "NoCookies/1.0"}.Open("/portal/Default.aspx"))
     End Sub
 
     <Fact>

@@ -213,7 +213,8 @@ Public MustInherit Class WeatherModule
                     Values = DefaultValue
                 End If
             Else
-                ' Do Bubkas
+                ' No cookie to read: the configured default stands.
+                Values = DefaultValue
             End If
         End If
 
