@@ -13,10 +13,9 @@ Public Class Parameter
         If id = True Then name = "smid"
 
         If Page.CurrentRequest(name) <> "" Then
-            ' IsNumeric accepts values like "1.5" that are no Integer. A missing, non-numeric or
-            ' non-integer value gives -1.
+            ' A missing, non-numeric or non-integer value, such as "1.5", gives -1.
             Dim value As Integer
-            If IsNumeric(Page.CurrentRequest(name)) = True AndAlso Integer.TryParse(Page.CurrentRequest(name), value) Then
+            If Integer.TryParse(Page.CurrentRequest(name), value) Then
                 Return value
             End If
         End If
