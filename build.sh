@@ -8,18 +8,18 @@ dll() { cp "$1"/src/bin/Debug/net48/*.dll "$2"; }
 
 # The Weather and Search controls' example
 mkdir -p out/weather/bin
-cp -r 003_IxmeRaWeather/example/. 003_IxmeRaWeather/web/. out/weather/
-dll 003_IxmeRaWeather out/weather/bin
+cp -r IxmeRaWeather/example/. IxmeRaWeather/web/. out/weather/
+dll IxmeRaWeather out/weather/bin
 
 # The stand-in portal with the DNN module in DesktopModules
 mkdir -p out/portal/bin out/portal/DesktopModules/IxmeRaWeather
 cp -r stubs/DotNetNuke/Portal/. out/portal/
-cp -r 002_IxmeRaDNNWeather/web/. 003_IxmeRaWeather/web/. out/portal/DesktopModules/IxmeRaWeather/
-dll 002_IxmeRaDNNWeather out/portal/bin
+cp -r IxmeRaDNNWeather/web/. IxmeRaWeather/web/. out/portal/DesktopModules/IxmeRaWeather/
+dll IxmeRaDNNWeather out/portal/bin
 
 # The helper library's example, with the advapi32 stand-in beside the library
 mkdir -p out/helpers/bin out/helpers/XmlData
-cp 001_IxmeRaControlsHelpers/example/Default.aspx 001_IxmeRaControlsHelpers/example/web.config out/helpers/
-cp 003_IxmeRaWeather/web/XmlData/en-US.xml out/helpers/XmlData/
-cp 001_IxmeRaControlsHelpers/example/bin/Debug/net48/*.dll stubs/advapi32/IxmeRaControlsHelpers.dll.config out/helpers/bin/
+cp IxmeRaControlsHelpers/example/Default.aspx IxmeRaControlsHelpers/example/web.config out/helpers/
+cp IxmeRaWeather/web/XmlData/en-US.xml out/helpers/XmlData/
+cp IxmeRaControlsHelpers/example/bin/Debug/net48/*.dll stubs/advapi32/IxmeRaControlsHelpers.dll.config out/helpers/bin/
 gcc -shared -fPIC -o out/helpers/bin/libadvapi32.so stubs/advapi32/advapi32.c
