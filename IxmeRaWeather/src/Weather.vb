@@ -396,7 +396,7 @@ Public Class Weather
     End Function
 
     Private Function GetWeatherString(ByVal Language As String, ByVal ProxyServer As String, ByVal ProxyPort As Integer, ByVal ProxyUsername As String, ByVal ProxyPassword As String) As String
-        Dim xsd As XmlDocument
+        Dim xDocument As XmlDocument
         Dim xsl As XslTransform
 
         If IsTraceActive Then
@@ -407,9 +407,9 @@ Public Class Weather
         xsl = New XslTransform
         Dim TransformArguments As XsltArgumentList = Me.TransformArguments()
 
-        xsd = Functions.GetWeatherDocument(Me.WeatherLocation, Me.WeatherLength, Me.WeatherUnit, Language, ProxyServer, ProxyPort, ProxyUsername, ProxyPassword)
+        xDocument = Functions.GetWeatherDocument(Me.WeatherLocation, Me.WeatherLength, Me.WeatherUnit, Language, ProxyServer, ProxyPort, ProxyUsername, ProxyPassword)
         xsl.Load(Me.CurrentStylesheet)
-        xsl.Transform(xsd, TransformArguments, writer, Nothing)
+        xsl.Transform(xDocument, TransformArguments, writer, Nothing)
 
         ' The cache entry expires 15 minutes from now, and TimeSpan.Zero means no sliding
         ' expiry. It is rewritten on every render under UniqueIdentifier, so two controls

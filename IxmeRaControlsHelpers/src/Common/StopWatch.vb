@@ -51,13 +51,13 @@ Public Class StopWatch
     ''' </summary>
     Public Function GetTime() As String
         Dim FinalTime As Integer = Now.Hour * 60 * 60 * 1000 + Now.Minute * 60 * 1000 + Now.Second * 1000 + Now.Millisecond
-        Dim microSeconds As Single
+        Dim seconds As Single
         If StopTime = 0 Then
-            microSeconds = (FinalTime - StartTime) / 1000
+            seconds = (FinalTime - StartTime) / 1000
         Else
-            microSeconds = (StopTime - StartTime) / 1000
+            seconds = (StopTime - StartTime) / 1000
         End If
-        Return microSeconds.ToString
+        Return seconds.ToString
     End Function
 
 

@@ -9,8 +9,8 @@ Public Class Parameter
     Public Shared Function GetInteger(ByVal name As String) As Integer
 
         ' When "sactl" is "loader", a request for "mid" reads "smid" instead.
-        Dim id As Boolean = Page.CurrentRequest("sactl") = "loader" AndAlso name = "mid"
-        If id = True Then name = "smid"
+        Dim readSmid As Boolean = Page.CurrentRequest("sactl") = "loader" AndAlso name = "mid"
+        If readSmid = True Then name = "smid"
 
         If Page.CurrentRequest(name) <> "" Then
             ' A missing, non-numeric or non-integer value, such as "1.5", gives -1.

@@ -245,7 +245,7 @@ Namespace Common
 
 			TranslateConditionsText(oNewNode, Language)
 			TranslateBarText(oNewNode, Language)
-			TranslateVisibiltyText(oNewNode, Language)
+			TranslateVisibilityText(oNewNode, Language)
 			TranslateConditionsWind(oNewNode, Language)
 			TranslateConditionsUV(oNewNode, Language)
 
@@ -306,7 +306,7 @@ Namespace Common
 
 #Region " cc "
 
-		Private Shared Sub TranslateVisibiltyText(ByRef xNewNode As XmlNode, ByVal Language As String)
+		Private Shared Sub TranslateVisibilityText(ByRef xNewNode As XmlNode, ByVal Language As String)
 			' Only the word "unlimited" is translated. Numeric visibility values stay as they are.
 			If Not xNewNode.Item("vis") Is Nothing Then
 				Dim invariantText As String = xNewNode.Item("vis").InnerText.ToLower
