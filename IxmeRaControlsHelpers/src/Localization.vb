@@ -165,7 +165,7 @@ Public Class Localization
             Dim translation As String = GetString(listItem.Text)
             ' Each item's text is the resource key. A key with no translation shows as "'key'
             ' missing!".
-            listItem.Text = IIf(1 = 0, listItem.Text, translation)
+            listItem.Text = translation
         Next
     End Sub
 

@@ -224,9 +224,7 @@ Public MustInherit Class WeatherModule
 #Region " Optional Interfaces "
 
     Public Function ExportModule(ByVal ModuleID As Integer) As String Implements IPortable.ExportModule
-        Dim sXML As String
-
-        Return sXML
+        Return Nothing
 
     End Function
 
@@ -250,7 +248,7 @@ Public MustInherit Class WeatherModule
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks>
-    ''' Ensure any code -- specifically directly modifying the controls -- are iconsized in the Init event
+    ''' Ensure any code -- specifically directly modifying the controls -- are initialized in the Init event
     ''' </remarks>
     Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Init
 
@@ -259,8 +257,7 @@ Public MustInherit Class WeatherModule
         w.UniqueIdentifier = ModuleId.ToString
 
         ' Set the default language
-        Dim CultureCode As String = PortalSettings.DefaultLanguage
-        CultureCode = CultureInfo.CurrentCulture.ToString
+        Dim CultureCode As String = CultureInfo.CurrentCulture.ToString
         ' For logged-in users, a set preferred locale replaces the current culture. The same
         ' code goes to both the forecast and the search control.
         If Request.IsAuthenticated AndAlso Not Null.IsNull(UserInfo.Profile.PreferredLocale) Then

@@ -57,7 +57,7 @@ Public Class Search
 				dg = DirectCast(datagridObj, DataGrid)
 				ds = Functions.SearchForLocation(t.Text)
 
-				If CType(ds, DataSet).Tables.Contains("loc") Then
+				If ds.Tables.Contains("loc") Then
 
 					' A "loc" table with zero rows also takes the Else branch, which binds an
 					' empty grid and reports a count of 0.

@@ -16,26 +16,23 @@ Public Class MakeRequest
     Public Function Create(ByVal Url As String, ByVal ProxyServer As String, ByVal ProxyPort As Integer, ByVal ProxyUsername As String, ByVal ProxyPassword As String) As HttpWebRequest
         ' Parameters
         Try
-            objWebRequest = CType(HttpWebRequest.Create(Url.ToString), HttpWebRequest)
+            objWebRequest = CType(HttpWebRequest.Create(Url), HttpWebRequest)
             If Not Common.Null.IsNull(ProxyServer) Then
                 If Not Common.Null.IsNull(ProxyPort) Then
-                    objWebRequest.Proxy = New WebProxy(ProxyServer.ToString(), ProxyPort)
+                    objWebRequest.Proxy = New WebProxy(ProxyServer, ProxyPort)
                 Else
                     objWebRequest.Proxy = New WebProxy(ProxyServer)
                 End If
 
                 ' The credentials go on the proxy, which asks for them.
                 If Not (Common.Null.IsNull(ProxyUsername) OrElse Common.Null.IsNull(ProxyPassword)) Then
-                    Dim ProxyCredential As String = ProxyUsername
-                    Dim ProxyPass As String = ProxyPassword
-
-                    If ProxyCredential.IndexOf("\"c) = -1 Then
+                    If ProxyUsername.IndexOf("\"c) = -1 Then
                         ' No domain/username combination
-                        objWebRequest.Proxy.Credentials = New NetworkCredential(ProxyCredential, ProxyPass)
+                        objWebRequest.Proxy.Credentials = New NetworkCredential(ProxyUsername, ProxyPassword)
                     Else
                         ' Domain/username combination present
-                        Dim ProxyDomain As String = Strings.Left(ProxyCredential, InStr(ProxyCredential, "\") - 1)
-                        objWebRequest.Proxy.Credentials = New NetworkCredential(ProxyCredential.Substring(ProxyDomain.Length + 1), ProxyPass, ProxyDomain)
+                        Dim ProxyDomain As String = Strings.Left(ProxyUsername, InStr(ProxyUsername, "\") - 1)
+                        objWebRequest.Proxy.Credentials = New NetworkCredential(ProxyUsername.Substring(ProxyDomain.Length + 1), ProxyPassword, ProxyDomain)
                     End If
                 End If
             End If
@@ -49,7 +46,7 @@ Public Class MakeRequest
 
     Public Function Create(ByVal Url As String) As HttpWebRequest
         Try
-            objWebRequest = CType(HttpWebRequest.Create(Url.ToString), HttpWebRequest)
+            objWebRequest = CType(HttpWebRequest.Create(Url), HttpWebRequest)
             objWebRequest.UserAgent = "ixmera.com helpers"
 
             Return objWebRequest

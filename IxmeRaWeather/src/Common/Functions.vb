@@ -68,18 +68,16 @@ Namespace Common
 					' Additional items in list
 					Dim itemsTrimmed As String = items.Trim()
 					Dim aryItems As Array = itemsTrimmed.Split(QueryDelimiter)
-					Dim trimmedItem As String
 					newQueryItem = String.Empty
 					' Only a match stops the loop. Each non-matching item sets the result to the
 					' full list plus the new identifier, so with no match, adding c to "aOb" gives
 					' "aObOc".
 					For Each workItem As String In aryItems
-						trimmedItem = workItem
-						If trimmedItem.Length > 0 Then
+						If workItem.Length > 0 Then
 							' UniqueIdentifier already exists in querystring - take it out! Only the whole
 							' item goes, so removing 1 from "1O11" leaves "11".
-							If UniqueIdentifier = trimmedItem Then
-								newQueryItem = (QueryDelimiter & items & QueryDelimiter).Replace(QueryDelimiter & trimmedItem & QueryDelimiter, QueryDelimiter.ToString)
+							If UniqueIdentifier = workItem Then
+								newQueryItem = (QueryDelimiter & items & QueryDelimiter).Replace(QueryDelimiter & workItem & QueryDelimiter, QueryDelimiter.ToString)
 								Exit For
 							Else
 								newQueryItem = items & QueryDelimiter & UniqueIdentifier
@@ -250,7 +248,6 @@ Namespace Common
 			TranslateConditionsUV(oNewNode, Language)
 
 #End Region
-			Dim oDayNodes As XmlNodeList = xDocument.SelectNodes("weather//dayf")
 			Dim x, y As Integer
 
 			' Assumes a "dayf" element exists. Only "day" children get weekday translation, and
