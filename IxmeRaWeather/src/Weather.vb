@@ -163,8 +163,8 @@ Public Class Weather
     Public Property WeatherStyle() As Style
         Get
             ' Enum values pass through ViewState as their numeric text, and the getter
-            ' converts them back. With nothing stored, the style is value 0.
-            Dim _viewstate As Style = GetViewState("style", 0)
+            ' converts them back. With nothing stored, the style is TodayWithExtended.
+            Dim _viewstate As Style = GetViewState("style", Style.TodayWithExtended)
             Return _viewstate
         End Get
         Set(ByVal value As Style)
@@ -217,7 +217,7 @@ Public Class Weather
     <Bindable(True)> _
     Public Property Title() As Title
         Get
-            Dim _viewstate As Title = GetViewState("title", 1)
+            Dim _viewstate As Title = GetViewState("title", Title.Closest)
             Return _viewstate
         End Get
         Set(ByVal Value As Title)
@@ -230,7 +230,7 @@ Public Class Weather
     <Category("Weather Settings")> _
     Public Property HyperLinkMode() As HyperLinkMode
         Get
-            Dim _viewstate As HyperLinkMode = GetViewState("linkmode", 0)
+            Dim _viewstate As HyperLinkMode = GetViewState("linkmode", HyperLinkMode.Postback)
             Return _viewstate
         End Get
         Set(ByVal Value As HyperLinkMode)
