@@ -11,7 +11,7 @@ Imports System.Web
 Public Class Browser
     Public Const Root As String = "http://127.0.0.1:8080"
     ''' <summary>The folder of the sites that ./start.sh serves.</summary>
-    Public Shared ReadOnly Sites As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../out"))
+    Public Shared ReadOnly Sites As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(New Uri(GetType(Browser).Assembly.CodeBase).LocalPath), "../../../../out"))
 
     Public ReadOnly Cookies As New CookieContainer
     Public Property Html As String
